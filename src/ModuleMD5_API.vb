@@ -25,7 +25,7 @@ Module ModuleMD5_API
 
     <DllImport("advapi32", CharSet:=CharSet.Unicode, SetLastError:=True,
      ExactSpelling:=True, EntryPoint:="CryptAcquireContextW")>
-    Public Function CryptAcquireContext(ByRef phProv As IntPtr, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszContainer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszProvider As String, ByVal dwProvType As Integer, ByVal dwFlags As Integer) As Boolean
+    Public Function CryptAcquireContext(ByRef phProv As IntPtr, ByVal pszContainer As String, ByVal pszProvider As String, ByVal dwProvType As Integer, ByVal dwFlags As Integer) As Boolean
     End Function
 
     <DllImport("advapi32", CharSet:=CharSet.Ansi, SetLastError:=True, ExactSpelling:=True)>

@@ -13,17 +13,17 @@ Public Class ModuleMD5_APITests
     Public Sub GetMD5_API_GivesTheFilesMD5InUppercaseHex(size As Integer)
         Dim data = New Byte(size - 1) {}
         Call New Random(size).NextBytes(data)
-        Dim path = System.IO.Path.GetTempFileName()
+        Dim filePath = Path.GetTempFileName()
         Try
-            File.WriteAllBytes(path, data)
+            File.WriteAllBytes(filePath, data)
             Dim str_md5 As String = Nothing
             Dim err_text As String = Nothing
 
-            Assert.True(GetMD5_API(path, str_md5, err_text))
+            Assert.True(GetMD5_API(filePath, str_md5, err_text))
             Assert.Equal(Convert.ToHexString(MD5.HashData(data)), str_md5)
             Assert.Null(err_text)
         Finally
-            File.Delete(path)
+            File.Delete(filePath)
         End Try
     End Sub
 

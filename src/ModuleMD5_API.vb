@@ -88,12 +88,12 @@ Module ModuleMD5_API
             Using (fs)
                 ' The file is hashed in 16384-byte blocks plus a tail; a 40000-byte file gives 2
                 ' full blocks and a 7232-byte tail.
-                Dim fileSize As Long = fs.Length \ 16384
-                Dim parts As Integer = CInt(fs.Length - (16384 * fileSize))
+                Dim blockCount As Long = fs.Length \ 16384
+                Dim tailSize As Integer = CInt(fs.Length - (16384 * blockCount))
 
                 Dim data As Byte() = New Byte(16383) {}
 
-                For i As Long = 1 To fileSize
+                For i As Long = 1 To blockCount
 
                     fs.Read(data, 0, 16384)
                     If (Not CryptHashData(hHash, data, UBound(data) - LBound(data) + 1, 0)) Then
@@ -102,12 +102,12 @@ Module ModuleMD5_API
 
                 Next
 
-                If (parts > 0) Then
+                If (tailSize > 0) Then
 
                     ' The buffer is resized to the tail so the length passed to CryptHashData
                     ' covers only the tail bytes.
-                    ReDim data(0 To parts - 1)
-                    fs.Read(data, 0, parts)
+                    ReDim data(0 To tailSize - 1)
+                    fs.Read(data, 0, tailSize)
 
                     If (Not CryptHashData(hHash, data, UBound(data) - LBound(data) + 1, 0)) Then
                         retVal = False

@@ -83,9 +83,7 @@ Module ModuleMD5_API
         End If
 
         Try
-            Dim fs As FileStream = New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
-
-            Using (fs)
+            Using fs As FileStream = New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                 ' The file is hashed in 16384-byte blocks plus a tail; a 40000-byte file gives 2
                 ' full blocks and a 7232-byte tail.
                 Dim blockCount As Long = fs.Length \ 16384
